@@ -158,7 +158,7 @@ Partial Public Class PopClient
 		
 	End Sub
 	
-	Private Sub CheckedListBox1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
+	Private Sub CheckedListBox1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles CheckedListBox1.SelectedIndexChanged
 		
 		
 		Dim i As Short
@@ -181,7 +181,7 @@ Partial Public Class PopClient
 		
 	End Sub
 	
-	Private Sub cmdDelete_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+	Private Sub cmdDelete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdDelete.Click
 		
 		Dim intCount As Short
 		Dim intpos As Short

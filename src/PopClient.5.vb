@@ -7,14 +7,14 @@ Imports nsoftware.IPWorks
 Partial Public Class PopClient
     Inherits System.Windows.Forms.Form
 
-    Public form2 As Form2
+    Public form2 As New Form2
     Friend WithEvents Button3 As System.Windows.Forms.Button
     Friend WithEvents ComboBox1 As System.Windows.Forms.ComboBox
     Friend WithEvents CheckBox5 As System.Windows.Forms.CheckBox
     Friend WithEvents NotifyIcon1 As System.Windows.Forms.NotifyIcon
     Friend WithEvents TextBox16 As System.Windows.Forms.TextBox
 
-    Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
         Dim bStop As Boolean = True
         Dim intCount As Integer
         Dim intMsg As Integer
@@ -82,7 +82,7 @@ Partial Public Class PopClient
         Me.Pop1.Disconnect()
     End Sub
 
-    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
         Dim i As Short
         Dim intFilterIndex As Short = Me.ComboBox1.SelectedIndex
         Dim intServer As Short = Me.ComboBox2.SelectedIndex
@@ -116,13 +116,13 @@ nx:
     End Sub
 
 
-    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem4.Click
         Help.ShowHelp(Me, "emred.chm")
     End Sub
 
 
     ' System tray loading
-    Private Sub CheckBox5_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckBox5_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox5.CheckedChanged
         Dim activ As Boolean = True
         ' Only checking the box sends the form to the tray. restore unchecks it again, and that
         ' runs this handler without doing anything.
@@ -171,12 +171,17 @@ nx:
         Me.Show()
     End Sub
 
-    Private Sub NotifyIcon1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    ' Stops Button6_Click and cmdConnect before their next server.
+    Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
+        bCancel = True
+    End Sub
+
+    Private Sub NotifyIcon1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles NotifyIcon1.Click
 
     End Sub
 
 
-    Private Sub PopClient_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub PopClient_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         Dim appdir As String = Application.StartupPath
         Dim fs As New StreamWriter(appdir & "\EmRedServers.ini")
         ' Removes the tray icon before the form goes away.
@@ -261,51 +266,61 @@ nx:
         fsFilter.Close()
     End Sub
 
-    Private Sub GroupBox1_Enter(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub GroupBox1_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles GroupBox1.Enter
 
     End Sub
 
-    Private Sub CheckedListBox1_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub CheckedListBox1_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckedListBox1.DoubleClick
         ' A double-click runs the same code as Button3.
         Me.Button3.PerformClick()
 
     End Sub
 
-    Private Sub MenuItem5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuItem5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem5.Click
         Me.form2.ShowDialog()
     End Sub
 
 #Region "Declarations"
+    Public myServer(9) As ServerList
+    Public myFilters(9) As filters
+    Public mailCounter(9) As Integer
+    ' Elapsed runs on the form's thread, since OnTimedEvent writes to the controls.
+    Public aTimer As New System.Timers.Timer With {.SynchronizingObject = Me}
+    Public bCancel As Boolean
+    Public bSendSummary As Boolean
+    Public bSendError As Boolean
+    Public bFilterPassed As Boolean
+    Public selectedIndex As Integer
     ''' <summary>
     ''' One entry per mailbox, kept in the same order as CheckedListBox1. Ports are stored as
     ''' strings. messageCount is not saved to the file.
     ''' </summary>
-    Structure ServerList
-        Dim popServer As String
-        Dim smtpServer As String
-        Dim userID As String
-        Dim passWord As String
-        Dim name As String
-        Dim popPort As String 'pop port
-        Dim smtpPort As String
-        Dim destination As String
-        Dim messageCount As Short
-        Dim checked As Boolean
-        Dim senderAddress As String
-        Dim smtpID As String
-        Dim smtpPassWord As String
-        Dim fireWallHost As String
-        Dim fireWallPort As String
+    Class ServerList
+        Public popServer As String
+        Public smtpServer As String
+        Public userID As String
+        Public passWord As String
+        Public name As String
+        Public popPort As String 'pop port
+        Public smtpPort As String
+        Public destination As String
+        Public messageCount As Short
+        Public checked As Boolean
+        Public senderAddress As String
+        Public smtpID As String
+        Public smtpPassWord As String
+        Public fireWallHost As String
+        Public fireWallPort As String
 
-    End Structure
+    End Class
     ''' <summary>
     ''' One forwarding rule per server. An empty filter or "No Restriction" forwards all mail.
     ''' </summary>
-    Structure filters
-        Dim server As String
-        Dim filter As String
-        Dim userOption As String
-    End Structure
+    Class filters
+        Public server As String
+        Public filter As String
+        Public userOption As String
+    End Class
 
 #End Region
 

@@ -26,7 +26,7 @@ Partial Public Class PopClient
     ''' PopClient_Load reads them back by line position, so the write order here must match the read
     ''' order there.
     ''' </summary>
-    Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
         Dim swriter As New System.IO.StreamWriter(Application.StartupPath & "\EmRedServers.ini")
         Dim swightwriter As System.IO.StreamWriter
         Dim simon As System.IO.StreamWriter
@@ -116,7 +116,7 @@ Partial Public Class PopClient
     ''' <summary>
     ''' Restores state from the three files. A missing file leaves its defaults in place.
     ''' </summary>
-    Private Sub PopClient_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub PopClient_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim sreader As System.IO.StreamReader
         Dim tic As Short
         Dim I As Short
@@ -315,7 +315,7 @@ Partial Public Class PopClient
         Next
     End Sub
 
-    Private Sub MenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem3.Click
         ' Disconnects the POP session before closing the form.
         Pop1.Disconnect()
         Me.Close()

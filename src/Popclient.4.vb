@@ -108,7 +108,7 @@ leave:
         bCancel = False
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim x As Short
         Dim y As Short
         Dim myObject As Object
@@ -203,19 +203,19 @@ leave:
     End Sub
 
     'Actions to set the buttons and textboxes on the form
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Button3.Enabled = True
         cmdDelete.Enabled = True
         clearTextBoxes()
         Button1.Text = "Add Server"
     End Sub
 
-    Private Sub lvwMessages_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lvwMessages_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lvwMessages.Click
 
     End Sub
 
 
-    Private Sub Pop1_OnHeader(ByVal sender As Object, ByVal e As nsoftware.IPWorks.PopHeaderEventArgs)
+    Private Sub Pop1_OnHeader(ByVal sender As Object, ByVal e As nsoftware.IPWorks.PopHeaderEventArgs) Handles Pop1.OnHeader
         'Set the header information into the listview
         Dim infoIndex As Object
 
@@ -239,7 +239,7 @@ leave:
     End Sub
 
     'load the selected server settings for editing
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
         selectedIndex = CheckedListBox1.SelectedIndex
         If selectedIndex = -1 Then
         Else
@@ -264,11 +264,11 @@ leave:
         End If
     End Sub
 
-    Private Sub GroupBox3_Enter(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub GroupBox3_Enter(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles GroupBox3.Enter
     End Sub
 
     'start or stop the mail monitor timer
-    Private Sub CheckBox1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckBox1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox1.CheckedChanged
         If CheckBox1.Checked = True Then
             aTimer.Enabled = True
             ' Minutes are converted to milliseconds. For example, 5 gives 300000.
@@ -279,7 +279,7 @@ leave:
     End Sub
 
     'send summary option checked
-    Private Sub CheckBox4_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckBox4_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox4.CheckedChanged
         If CheckBox4.CheckState = CheckState.Checked Then
             bSendSummary = True
             TextBox15.Enabled = True
@@ -290,7 +290,7 @@ leave:
     End Sub
 
     'when clicked, hide or display mail monitor
-    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         Dim MoveIt As Boolean = True
         If GroupBox4.Visible <> MoveIt Then
             GroupBox4.Visible = True
@@ -299,7 +299,7 @@ leave:
     End Sub
 
     'change interval on mail monitor
-    Private Sub NumericUpDown1_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub NumericUpDown1_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NumericUpDown1.ValueChanged
         aTimer.Enabled = False
         aTimer.Interval = NumericUpDown1.Value * 60 * 1000
         aTimer.Enabled = True
