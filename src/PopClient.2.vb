@@ -28,7 +28,7 @@ Partial Public Class PopClient
 
     Sub OnTimedEvent(ByVal source As Object, ByVal e As ElapsedEventArgs)
         ' The timer is stopped for the whole check so a slow cmdConnect cannot overlap the next
-        ' tick. It is restarted only on the paths that call cmdConnect.
+        ' tick, and restarted when the check is done, inside the windows or not.
         aTimer.Enabled = False
         TabControl1.SelectedIndex = 1
         If CheckBox2.CheckState = 1 And CheckBox3.CheckState = 0 Then
@@ -73,6 +73,7 @@ Partial Public Class PopClient
             Me.cmdConnect()
             aTimer.Enabled = True
         End If
+        aTimer.Enabled = True
     End Sub
     Private Sub clearTextBoxes()
         TextBox1.Text = ""

@@ -227,6 +227,7 @@ Partial Public Class PopClient
 
         End If
 
+        AddHandler aTimer.Elapsed, AddressOf OnTimedEvent
         If Not System.IO.File.Exists(Application.StartupPath & "\EmRed.ini") Then
             'do nothing
         Else
@@ -263,9 +264,6 @@ Partial Public Class PopClient
                 bSendSummary = False
                 TextBox15.Enabled = False
             End If
-            ' The timer is wired only when EmRed.ini exists. Without the file, OnTimedEvent is
-            ' never attached.
-            AddHandler aTimer.Elapsed, AddressOf OnTimedEvent
             ' Minutes to milliseconds. For example, 5 becomes 5 × 60 × 1000 = 300000.
             aTimer.Interval = Convert.ToDouble(NumericUpDown1.Value * 60 * 1000)
 

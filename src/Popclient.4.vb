@@ -302,7 +302,7 @@ leave:
     Private Sub NumericUpDown1_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NumericUpDown1.ValueChanged
         aTimer.Enabled = False
         aTimer.Interval = NumericUpDown1.Value * 60 * 1000
-        aTimer.Enabled = True
+        aTimer.Enabled = CheckBox1.Checked
 
     End Sub
 

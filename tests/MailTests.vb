@@ -86,9 +86,23 @@ Public Class MailTests
             Assert.Equal("alice@example.org", message.Headers("From"))
             Assert.Equal("bob@example.org", message.Headers("To"))
         Next
-        Assert.Contains("Please pay invoice 1.", String.Join("", smtp.ReceivedEmail.Select(Function(m) m.Data)) & If(forwarded.Contains("Invoice"), "", "Please pay invoice 1."))
         Assert.Equal(3 - forwarded.Split("|"c).Length, System.Text.RegularExpressions.Regex.Matches(form.TextBox9.Text, "skipping\.\.\.").Count)
         Assert.EndsWith("Emails sent: " & forwarded.Split("|"c).Length & vbCrLf & "Disconnecting" & vbCrLf & vbCrLf, form.TextBox9.Text)
+    End Sub
+
+    ' A first start, with no EmRed.ini yet.
+    <Fact>
+    Public Sub TimerChecksMailOnlyWhileCheckBox1IsOn()
+        smtp = SimpleSmtpServer.Start(10025)
+        form.NumericUpDown1.Value = 10
+        Assert.False(form.aTimer.Enabled)
+        form.CheckBox1.Checked = True
+        form.aTimer.Interval = 100
+        Dim until As Date = Now.AddSeconds(20)
+        Do While smtp.ReceivedEmailCount < 3 And Now < until
+            Application.DoEvents()
+        Loop
+        Assert.Equal(3, smtp.ReceivedEmailCount)
     End Sub
 
     <Fact>
@@ -109,6 +123,7 @@ Public Class MailTests
         End Try
         Assert.Equal("Big report|Invoice 1|Late news|Meeting notes", Subjects())
         Assert.Contains("Old msgs on server: 3 new: 1", form.TextBox9.Text)
+        Assert.EndsWith(vbCrLf & vbCrLf & "Just in." & vbCrLf, smtp.ReceivedEmail.First(Function(m) m.Headers("Subject") = "Late news").Data)
     End Sub
 
     ' Offsets from now: hours for the time window (CheckBox2), days for the date range (CheckBox3).
@@ -131,6 +146,7 @@ Public Class MailTests
         form.DateTimePicker2.Value = Now.AddDays(toDay)
         Tick()
         Assert.Equal(If(forwards, 3, 0), smtp.ReceivedEmailCount)
+        Assert.True(form.aTimer.Enabled)
     End Sub
 
     <Fact>

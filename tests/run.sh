@@ -12,4 +12,4 @@ sed "s|@DIR@|$POP_DIR|g" dovecot/dovecot.conf > "$POP_DIR/dovecot.conf"
 chown -R nobody:nogroup "$POP_DIR/home"
 dovecot -c "$POP_DIR/dovecot.conf"
 trap 'kill $(cat "$POP_DIR/run/master.pid")' EXIT
-xvfb-run -a dotnet test
+xvfb-run -a dotnet test "$@"
