@@ -228,30 +228,25 @@ Partial Public Class PopClient
         End With
         Me.TabPage3.Controls.AddRange(New Control() {Me.ComboBox2, Me.ComboBox1, Me.TextBox16, Me.Button4, Me.TextBox17})
 
-        'Options page
-        With Me.NumericUpDown1
-            .Minimum = 5
-            .Maximum = 120
-            .Location = New Point(200, 18)
-            .Size = New Size(60, 20)
-        End With
+        Me.NumericUpDown1.Minimum = 5
+        Me.NumericUpDown1.Maximum = 120
         Me.DateTimePicker3.ShowUpDown = True
         Me.DateTimePicker4.ShowUpDown = True
-        y = 20
+        'Options page: each check box starts a row, and what follows it stands to its right
+        y = -10
         For Each box As Object In New Object() {CheckBox1, NumericUpDown1, "minutes", CheckBox2, DateTimePicker3, "and", DateTimePicker4, _
                 CheckBox3, DateTimePicker1, "to", DateTimePicker2, CheckBox4, TextBox15, CheckBox5}
             If TypeOf box Is CheckBox Then
                 y = y + 30
-                box.Location = New Point(8, y - 30)
+                box.Location = New Point(8, y)
                 box.Size = New Size(190, 20)
-                Me.GroupBox3.Controls.Add(box)
             ElseIf TypeOf box Is String Then
-                Me.GroupBox3.Controls.Add(New Label With {.Text = box, .Location = New Point(Me.GroupBox3.Controls(Me.GroupBox3.Controls.Count - 1).Right + 5, y - 27), .Size = New Size(50, 20)})
+                box = New Label With {.Text = box, .Location = New Point(Me.GroupBox3.Controls(Me.GroupBox3.Controls.Count - 1).Right + 5, y + 3), .Size = New Size(50, 20)}
             Else
-                box.Location = New Point(Me.GroupBox3.Controls(Me.GroupBox3.Controls.Count - 1).Right + 5, y - 30)
+                box.Location = New Point(Me.GroupBox3.Controls(Me.GroupBox3.Controls.Count - 1).Right + 5, y)
                 box.Size = New Size(If(TypeOf box Is DateTimePicker, 150, 60), 20)
-                Me.GroupBox3.Controls.Add(box)
             End If
+            Me.GroupBox3.Controls.Add(box)
         Next
         Me.CheckBox1.Text = "Check mail every"
         Me.CheckBox2.Text = "Only between (time)"
@@ -263,7 +258,7 @@ Partial Public Class PopClient
         With Me.GroupBox3
             .Text = "Options"
             .Location = New Point(8, 8)
-            .Size = New Size(592, y + 10)
+            .Size = New Size(592, y + 40)
         End With
         Me.TabPage4.Controls.Add(Me.GroupBox3)
 
