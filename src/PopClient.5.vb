@@ -206,7 +206,7 @@ nx:
             fs.WriteLine(myServer(i).popServer)
             fs.WriteLine(myServer(i).smtpServer)
             fs.WriteLine(myServer(i).userID)
-            fs.WriteLine(myServer(i).passWord)
+            fs.WriteLine(ProtectPassword(myServer(i).passWord))
             fs.WriteLine(myServer(i).name)
             fs.WriteLine(myServer(i).popPort)
             fs.WriteLine(myServer(i).smtpPort)
@@ -221,7 +221,7 @@ nx:
             If myServer(i).smtpPassWord = "" Then
                 fs.WriteLine("NULL")
             Else
-                fs.WriteLine(myServer(i).smtpPassWord)
+                fs.WriteLine(ProtectPassword(myServer(i).smtpPassWord))
             End If
             If myServer(i).fireWallHost = "" Then
                 fs.WriteLine("NULL")

@@ -48,7 +48,7 @@ Partial Public Class PopClient
             swriter.WriteLine(myServer(I).popServer)
             swriter.WriteLine(myServer(I).smtpServer)
             swriter.WriteLine(myServer(I).userID)
-            swriter.WriteLine(myServer(I).passWord)
+            swriter.WriteLine(ProtectPassword(myServer(I).passWord))
             swriter.WriteLine(myServer(I).name)
             swriter.WriteLine(myServer(I).popPort)
             swriter.WriteLine(myServer(I).smtpPort)
@@ -65,7 +65,7 @@ Partial Public Class PopClient
             If myServer(I).smtpPassWord = "" Then
                 swriter.WriteLine("NULL")
             Else
-                swriter.WriteLine(myServer(I).smtpPassWord)
+                swriter.WriteLine(ProtectPassword(myServer(I).smtpPassWord))
             End If
             If myServer(I).fireWallHost = "" Then
                 swriter.WriteLine("NULL")
@@ -187,7 +187,7 @@ Partial Public Class PopClient
                     .popServer = tempString(0)
                     .smtpServer = tempString(1)
                     .userID = tempString(2)
-                    .passWord = tempString(3)
+                    .passWord = UnprotectPassword(tempString(3))
                     .name = tempString(4)
                     .popPort = tempString(5)
                     .smtpPort = tempString(6)
@@ -197,7 +197,7 @@ Partial Public Class PopClient
                     .checked = tempString(8)
                     .senderaddress = tempString(9)
                     .smtpID = tempString(10)
-                    .smtpPassWord = tempString(11)
+                    .smtpPassWord = UnprotectPassword(tempString(11))
                     .fireWallHost = tempString(12)
                     .fireWallPort = tempString(13)
 
@@ -276,7 +276,7 @@ Partial Public Class PopClient
 
             If (CheckBox2.CheckState = CheckState.Checked) Then TextBox9.Text = TextBox9.Text + "Timer Range Option Enabled" & vbCrLf
             If (CheckBox3.CheckState = CheckState.Checked) Then TextBox9.Text = TextBox9.Text + "Date Range Option Enabled" & vbCrLf
-            If (CheckBox3.CheckState = CheckState.Checked) And Format(Now, "MM/dd/yyyy") > Format(DateTimePicker2.Value, "MM/dd/yyyy") Then TextBox9.Text = TextBox9.Text + "Check date range" & vbCrLf
+            If (CheckBox3.CheckState = CheckState.Checked) And Now.Date > DateTimePicker2.Value.Date Then TextBox9.Text = TextBox9.Text + "Check date range" & vbCrLf
             If (CheckBox4.CheckState = CheckState.Checked) Then TextBox9.Text = TextBox9.Text + "Summary Email Option Enabled" & vbCrLf
             TextBox9.Text = TextBox9.Text + vbCrLf
 
@@ -312,6 +312,22 @@ Partial Public Class PopClient
             TextBox17.Text = (TextBox17.Text + myFilters(tic).server) + " forwards email when " + myFilters(tic).filter + " " + myFilters(tic).useroption + vbCrLf
         Next
     End Sub
+
+    ' Passwords are saved encrypted for the Windows user (DPAPI), as base64, so the servers file
+    ' does not show them to others who can read the folder.
+    Private Function ProtectPassword(ByVal passWord As String) As String
+        Return Convert.ToBase64String(ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(passWord), Nothing, DataProtectionScope.CurrentUser))
+    End Function
+
+    ' A line that does not decrypt is a password saved in plain text by an earlier version, and is
+    ' taken as it stands.
+    Private Function UnprotectPassword(ByVal line As String) As String
+        Try
+            Return System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(line), Nothing, DataProtectionScope.CurrentUser))
+        Catch ex As Exception
+            Return line
+        End Try
+    End Function
 
     Private Sub MenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem3.Click
         ' Disconnects the POP session before closing the form.

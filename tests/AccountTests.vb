@@ -33,8 +33,10 @@ Public Class AccountTests
         Assert.True(form.CheckedListBox1.GetItemChecked(0))
         Assert.Equal({"Work"}, form.ComboBox2.Items.Cast(Of String))
         Assert.Contains("Work forwards with no restriction", form.TextBox17.Text)
-        Assert.Equal({"pop.example.org", "smtp.example.org", "alice", "secret", "Work", "110", "25", "bob@example.org", "True",
-            "alice@example.org", "NULL", "NULL", "NULL", "NULL"}, File.ReadAllLines(SettingsFile("EmRedServers.ini")))
+        Dim lines As String() = File.ReadAllLines(SettingsFile("EmRedServers.ini"))
+        Assert.NotEqual("secret", lines(3))
+        Assert.Equal({"pop.example.org", "smtp.example.org", "alice", lines(3), "Work", "110", "25", "bob@example.org", "True",
+            "alice@example.org", "NULL", "NULL", "NULL", "NULL"}, lines)
         Assert.Equal(9, File.ReadAllLines(SettingsFile("EmRed.ini")).Length)
         Assert.Equal("Work", File.ReadAllLines(SettingsFile("EmRedFilters.ini"))(0))
     End Sub
@@ -114,8 +116,11 @@ Public Class AccountTests
         form.DateTimePicker2.Value = time.AddDays(3)
         form.DateTimePicker3.Value = time
         form.DateTimePicker4.Value = time.AddHours(8)
+        form.myServer(0).smtpPassWord = "relay"
         form.MenuItem2.PerformClick()
         form.Dispose()
+        Assert.DoesNotContain("secret", File.ReadAllText(SettingsFile("EmRedServers.ini")))
+        Assert.DoesNotContain("relay", File.ReadAllText(SettingsFile("EmRedServers.ini")))
 
         Start()
         Assert.Equal({"Test"}, form.CheckedListBox1.Items.Cast(Of String))
@@ -130,5 +135,7 @@ Public Class AccountTests
         Assert.Equal(time.AddHours(8), form.DateTimePicker4.Value)
         Assert.Equal("", form.myServer(0).smtpID)
         Assert.Equal("", form.myServer(0).fireWallPort)
+        Assert.Equal("secret", form.myServer(0).passWord)
+        Assert.Equal("relay", form.myServer(0).smtpPassWord)
     End Sub
 End Class

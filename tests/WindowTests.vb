@@ -49,6 +49,7 @@ Public Class WindowTests
         form.MenuItem3.PerformClick()
         Assert.True(form.IsDisposed)
         Assert.Equal("Test", File.ReadAllLines(SettingsFile("EmRedServers.ini"))(4))
+        Assert.DoesNotContain("secret", File.ReadAllText(SettingsFile("EmRedServers.ini")))
         Assert.Equal("45", File.ReadAllLines(SettingsFile("EmRed.ini"))(4))
         Assert.Equal("Test", File.ReadAllLines(SettingsFile("EmRedFilters.ini"))(0))
     End Sub
