@@ -28,8 +28,8 @@ Partial Public Class PopClient
     ''' </summary>
     Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
         Dim swriter As New System.IO.StreamWriter(Application.StartupPath & "\EmRedServers.ini")
-        Dim swightwriter As System.IO.StreamWriter
-        Dim simon As System.IO.StreamWriter
+        Dim settingsWriter As System.IO.StreamWriter
+        Dim filtersWriter As System.IO.StreamWriter
         Dim I As Short
 
         ' Copies each item's check state into myServer before saving, so the saved flag matches
@@ -84,33 +84,33 @@ Partial Public Class PopClient
         swriter.Close()
 
         ' Nine lines, read back in this order by Load.
-        swightwriter = New System.IO.StreamWriter(Application.StartupPath & "\EmRed.ini")
+        settingsWriter = New System.IO.StreamWriter(Application.StartupPath & "\EmRed.ini")
 
-        swightwriter.WriteLine(CheckBox1.CheckState) 'global enabled
-        swightwriter.WriteLine(CheckBox2.CheckState) 'timer enabled
-        swightwriter.WriteLine(CheckBox3.CheckState) 'date enabled
-        swightwriter.WriteLine(CheckBox4.CheckState) 'email enabled
+        settingsWriter.WriteLine(CheckBox1.CheckState) 'global enabled
+        settingsWriter.WriteLine(CheckBox2.CheckState) 'timer enabled
+        settingsWriter.WriteLine(CheckBox3.CheckState) 'date enabled
+        settingsWriter.WriteLine(CheckBox4.CheckState) 'email enabled
         ' Timer delay in minutes. Load replaces any value outside 5 to 120 with 5.
-        swightwriter.WriteLine(NumericUpDown1.Value) 'timer delay
+        settingsWriter.WriteLine(NumericUpDown1.Value) 'timer delay
         ' The dates and times are written with the current culture's format and parsed back with
         ' CDate, so both sides must run under the same culture.
-        swightwriter.WriteLine(Me.DateTimePicker1.Value) 'short date
-        swightwriter.WriteLine(Me.DateTimePicker2.Value) 'short date
-        swightwriter.WriteLine(Me.DateTimePicker3.Value) 'time
-        swightwriter.WriteLine(Me.DateTimePicker4.Value) 'time
-        swightwriter.Flush()
-        swightwriter.Close()
+        settingsWriter.WriteLine(Me.DateTimePicker1.Value) 'short date
+        settingsWriter.WriteLine(Me.DateTimePicker2.Value) 'short date
+        settingsWriter.WriteLine(Me.DateTimePicker3.Value) 'time
+        settingsWriter.WriteLine(Me.DateTimePicker4.Value) 'time
+        settingsWriter.Flush()
+        settingsWriter.Close()
 
 
-        simon = New System.IO.StreamWriter(Application.StartupPath & "\EmRedFilters.ini")
+        filtersWriter = New System.IO.StreamWriter(Application.StartupPath & "\EmRedFilters.ini")
         ' One three-line filter record (server, filter, option) per listed account, in list order.
         For I = 0 To CheckedListBox1.Items.Count - 1
-            simon.WriteLine(myFilters(I).server)
-            simon.WriteLine(myFilters(I).filter)
-            simon.WriteLine(myFilters(I).useroption)
+            filtersWriter.WriteLine(myFilters(I).server)
+            filtersWriter.WriteLine(myFilters(I).filter)
+            filtersWriter.WriteLine(myFilters(I).useroption)
         Next
-        simon.Flush()
-        simon.Close()
+        filtersWriter.Flush()
+        filtersWriter.Close()
     End Sub
 
     ''' <summary>
@@ -123,8 +123,8 @@ Partial Public Class PopClient
         Dim tempString(13) As String
         Dim templine As String
         Dim a As New System.DateTime
-        Dim simon As System.IO.StreamReader
-        Dim myjunk As System.IO.StreamReader
+        Dim filtersReader As System.IO.StreamReader
+        Dim settingsReader As System.IO.StreamReader
         I = 0
         ' The process list includes this process, so an upper bound above 0 means another copy is
         ' running. Close does not end this method, so the rest of Load still runs.
@@ -232,31 +232,31 @@ Partial Public Class PopClient
             'do nothing
         Else
 
-            myjunk = New StreamReader(Application.StartupPath & "\EmRed.ini")
-            templine = myjunk.ReadLine()
+            settingsReader = New StreamReader(Application.StartupPath & "\EmRed.ini")
+            templine = settingsReader.ReadLine()
             ' Throws if the line is missing or not numeric. There is no fallback for a malformed
             ' file.
             CheckBox1.CheckState = CInt(templine)
-            templine = myjunk.ReadLine()
+            templine = settingsReader.ReadLine()
             CheckBox2.CheckState = CInt(templine)
-            templine = myjunk.ReadLine()
+            templine = settingsReader.ReadLine()
             CheckBox3.CheckState = CInt(templine)
-            templine = myjunk.ReadLine()
+            templine = settingsReader.ReadLine()
             CheckBox4.CheckState = CInt(templine)
-            templine = myjunk.ReadLine()
+            templine = settingsReader.ReadLine()
             ' Out-of-range values fall back to 5, not to the nearest limit. For example, 200
             ' becomes 5.
             If CInt(templine) < 5 Or CInt(templine) > 120 Then templine = CInt(5)
             NumericUpDown1.Value = CDec(templine)
-            a = CDate(myjunk.ReadLine())
+            a = CDate(settingsReader.ReadLine())
             DateTimePicker1.Value = a
-            a = CDate(myjunk.ReadLine())
+            a = CDate(settingsReader.ReadLine())
             DateTimePicker2.Value = a
-            a = CDate(myjunk.ReadLine())
+            a = CDate(settingsReader.ReadLine())
             DateTimePicker3.Value = a
-            a = CDate(myjunk.ReadLine())
+            a = CDate(settingsReader.ReadLine())
             DateTimePicker4.Value = a
-            myjunk.Close()
+            settingsReader.Close()
             If CheckBox4.CheckState = CheckState.Checked Then
                 bSendSummary = True
                 TextBox15.Enabled = True
@@ -298,14 +298,14 @@ Partial Public Class PopClient
         Else
 
 
-            simon = New System.IO.StreamReader(Application.StartupPath & "\EmRedFilters.ini")
+            filtersReader = New System.IO.StreamReader(Application.StartupPath & "\EmRedFilters.ini")
 
             For tic = 0 To 0
-                myFilters(tic).server = simon.ReadLine
-                myFilters(tic).filter = simon.ReadLine
-                myFilters(tic).useroption = simon.ReadLine
+                myFilters(tic).server = filtersReader.ReadLine
+                myFilters(tic).filter = filtersReader.ReadLine
+                myFilters(tic).useroption = filtersReader.ReadLine
             Next
-            simon.Close()
+            filtersReader.Close()
         End If
 
         For tic = 0 To CheckedListBox1.Items.Count - 1
