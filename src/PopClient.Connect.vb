@@ -6,7 +6,6 @@ Partial Public Class PopClient
         Dim i As Integer
         Dim x As Short
         Dim m As Integer
-        Dim moveIt As Boolean = True
 
         'Check size of scratch pad box. Area is set to clear after 64k.
         If Len(TextBox9.Text) > 64000 Then
@@ -17,7 +16,7 @@ Partial Public Class PopClient
         For i = 0 To CheckedListBox1.Items.Count - 1
             ' bCancel is only checked between servers, so a cancel request takes effect once the
             ' current server has been fully handled.
-            If bCancel = moveIt Then GoTo leave
+            If bCancel = True Then GoTo leave
 
             If CheckedListBox1.GetItemCheckState(i) = CheckState.Checked Then
                 TextBox9.AppendText("Connecting to " & myServer(i).name & " at " & Now & vbCrLf)
@@ -111,7 +110,6 @@ leave:
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim x As Short
         Dim y As Short
-        Dim myObject As Object
 
         Button3.Enabled = True
         cmdDelete.Enabled = True
@@ -173,8 +171,7 @@ leave:
             End If
 
             'save new server
-            myObject = myServer(y)
-            With myObject
+            With myServer(y)
                 .popServer = TextBox1.Text
                 .smtpServer = TextBox2.Text
                 .userID = TextBox3.Text
@@ -291,8 +288,7 @@ leave:
 
     'when clicked, hide or display mail monitor
     Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
-        Dim MoveIt As Boolean = True
-        If GroupBox4.Visible <> MoveIt Then
+        If GroupBox4.Visible <> True Then
             GroupBox4.Visible = True
         Else : GroupBox4.Visible = False
         End If

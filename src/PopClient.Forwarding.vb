@@ -17,7 +17,6 @@ Partial Public Class PopClient
 		Dim totalsent As Short
 
 
-        Dim bTrue As Boolean = True
 
 
 		'that displays how many emails have been forwarded when finished
@@ -29,7 +28,7 @@ Partial Public Class PopClient
 		TextBox9.AppendText("Starting to forward emails..." & vbCrLf)
 
         ' When a summary is requested, it replaces per-message forwarding entirely.
-        If (bSendSummary = bTrue) Then
+        If (bSendSummary = True) Then
             sendSummary(myServerIndex)
             Exit Sub
 
@@ -39,7 +38,7 @@ Partial Public Class PopClient
 		' Resumes at mailCounter for this server, so messages already forwarded in an earlier pass
 		' are not sent again.
 		For i = mailCounter(myServerIndex) To totalMessages - 1
-            If (bCancel = bTrue) Then
+            If (bCancel = True) Then
                 Exit For
             End If
 
@@ -109,7 +108,7 @@ Partial Public Class PopClient
                 filterCheck(myServerIndex, i)
 
 
-                If bFilterPassed = bTrue Then
+                If bFilterPassed = True Then
                     totalsent = totalsent + 1
                     Smtp1.Send()
 
@@ -185,7 +184,6 @@ Partial Public Class PopClient
 		
 		Dim intCount As Short
 		Dim intpos As Short
-		Dim tempfilter As Object
 		
 		' SelectedIndex is -1 when no item is selected.
 		If CheckedListBox1.SelectedIndex = -1 Then
@@ -217,15 +215,13 @@ Partial Public Class PopClient
                     .FirewallPort = myServer(intCount + 1).fireWallPort
 				End With
 				
-				tempfilter = myFilters(intCount)
 				
-				With tempfilter
+				With myFilters(intCount)
 					.server = myFilters(intCount + 1).server
 					.filter = myFilters(intCount + 1).filter
                     .useroption = myFilters(intCount + 1).useroption
 				End With
 				
-				tempfilter = Nothing
 				
 			End If
 			

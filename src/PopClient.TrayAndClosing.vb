@@ -15,7 +15,6 @@ Partial Public Class PopClient
     Friend WithEvents TextBox16 As System.Windows.Forms.TextBox
 
     Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
-        Dim bStop As Boolean = True
         Dim intCount As Integer
         Dim intMsg As Integer
         ' myServer is indexed by list position, so it needs at least as many entries as
@@ -23,7 +22,7 @@ Partial Public Class PopClient
         For intCount = 0 To Me.CheckedListBox1.Items.Count - 1
             ' Checked before each server. The DoEvents calls below let the UI change bCancel while
             ' the loop runs.
-            If bCancel = bStop Then Exit For
+            If bCancel = True Then Exit For
             'connects to the server retrieved from collection.
             Me.Pop1.Disconnect()
             Try
@@ -123,7 +122,6 @@ nx:
 
     ' System tray loading
     Private Sub CheckBox5_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox5.CheckedChanged
-        Dim activ As Boolean = True
         ' Only checking the box sends the form to the tray. restore unchecks it again, and that
         ' runs this handler without doing anything.
         If Me.CheckBox5.CheckState = CheckState.Checked Then
@@ -142,7 +140,7 @@ nx:
             Me.ShowInTaskbar = False
             ' The tray tooltip shows the state of CheckBox1. setActiv and setInactive keep the two
             ' in step.
-            If Me.CheckBox1.Checked = activ Then
+            If Me.CheckBox1.Checked = True Then
                 Me.NotifyIcon1.Text = "Status: Activ - Right Click for the menu"
             Else
                 Me.NotifyIcon1.Text = "Status: Inactiv - Right Click for the menu"
