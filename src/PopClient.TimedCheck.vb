@@ -31,7 +31,7 @@ Partial Public Class PopClient
         ' tick, and restarted when the check is done, inside the windows or not.
         aTimer.Enabled = False
         TabControl1.SelectedIndex = 1
-        If CheckBox2.CheckState = 1 And CheckBox3.CheckState = 0 Then
+        If CheckBox2.CheckState = CheckState.Checked And CheckBox3.CheckState = CheckState.Unchecked Then
             ' When DateTimePicker4 is not after DateTimePicker3 the window wraps past midnight, so
             ' a time at or after the start or at or before the end counts. For example, start
             ' 22:00 and end 06:00 match 23:30 and 05:00 but not 12:00. Zero-padded 24-hour "HH:mm"
@@ -48,7 +48,7 @@ Partial Public Class PopClient
                 Me.cmdConnect()
                 aTimer.Enabled = True
             End If
-        ElseIf CheckBox3.CheckState = 1 And CheckBox2.CheckState = 0 Then
+        ElseIf CheckBox3.CheckState = CheckState.Checked And CheckBox2.CheckState = CheckState.Unchecked Then
             ' "yyyy/MM/dd" strings sort like the dates, so this checks that today is between
             ' DateTimePicker1 and DateTimePicker2, inclusive.
             If Format(Now, "yyyy/MM/dd") >= Format(DateTimePicker1.Value, "yyyy/MM/dd") And Format(Now, "yyyy/MM/dd") <= Format(DateTimePicker2.Value, "yyyy/MM/dd") Then
@@ -56,7 +56,7 @@ Partial Public Class PopClient
                 Me.cmdConnect()
                 aTimer.Enabled = True
             End If
-        ElseIf CheckBox3.CheckState = 1 And CheckBox2.CheckState = 1 Then
+        ElseIf CheckBox3.CheckState = CheckState.Checked And CheckBox2.CheckState = CheckState.Checked Then
             ' With both boxes checked, the time window and the date range must both hold.
             If Format(DateTimePicker4.Value, "HH:mm") <= Format(DateTimePicker3.Value, "HH:mm") And (Format(Now, "HH:mm") >= Format(DateTimePicker3.Value, "HH:mm") Or Format(Now, "HH:mm") <= Format(DateTimePicker4.Value, "HH:mm")) And Format(Now, "yyyy/MM/dd") >= Format(DateTimePicker1.Value, "yyyy/MM/dd") And Format(Now, "yyyy/MM/dd") <= Format(DateTimePicker2.Value, "yyyy/MM/dd") Then
                 aTimer.Enabled = False

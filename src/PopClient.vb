@@ -193,7 +193,7 @@ Partial Public Class PopClient
                     .smtpPort = tempString(6)
                     .destination = tempString(7)
                     ' Holds the "True"/"False" text written on save. It is converted to Boolean
-                    ' when the list is filled.
+                    ' on this assignment.
                     .checked = tempString(8)
                     .senderaddress = tempString(9)
                     .smtpID = tempString(10)
@@ -222,7 +222,7 @@ Partial Public Class PopClient
                 CheckedListBox1.Items.Add(myServer(tic).name)
                 ' The item was just added at index tic, so the check index matches the account
                 ' index.
-                CheckedListBox1.SetItemChecked(tic, CType(myServer(tic).checked, Boolean))
+                CheckedListBox1.SetItemChecked(tic, myServer(tic).checked)
             Next
 
         End If
@@ -246,7 +246,7 @@ Partial Public Class PopClient
             templine = settingsReader.ReadLine()
             ' Out-of-range values fall back to 5, not to the nearest limit. For example, 200
             ' becomes 5.
-            If CInt(templine) < 5 Or CInt(templine) > 120 Then templine = CInt(5)
+            If CInt(templine) < 5 Or CInt(templine) > 120 Then templine = 5
             NumericUpDown1.Value = CDec(templine)
             a = CDate(settingsReader.ReadLine())
             DateTimePicker1.Value = a
@@ -265,7 +265,7 @@ Partial Public Class PopClient
                 TextBox15.Enabled = False
             End If
             ' Minutes to milliseconds. For example, 5 becomes 5 × 60 × 1000 = 300000.
-            aTimer.Interval = Convert.ToDouble(NumericUpDown1.Value * 60 * 1000)
+            aTimer.Interval = NumericUpDown1.Value * 60 * 1000
 
             ' CheckBox1 alone controls whether timed checks start.
             If CheckBox1.Checked Then
